@@ -5,7 +5,6 @@ Option Strict On
 Imports System.IO
 Imports System.Timers
 Imports System.Text
-Imports VALSALOR.Tools.ProcessMonitoring.IFileMonitor
 
 Namespace VALSALOR.Tools.ProcessMonitoring
 ''' <summary>

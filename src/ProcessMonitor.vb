@@ -130,7 +130,7 @@ Namespace VALSALOR.Tools.ProcessMonitoring
                         ' handled after it ends. An Id is recorded only the first time it is seen.
                         If processToMonitor IsNot Nothing AndAlso refreshChildProcessSysInfo < Date.Now Then
                             Try
-                                Dim processTree = processToMonitor.GetProcessTree()
+                                Dim processTree = ProcessExtensions.GetProcessTree(processToMonitor)
                                 For Each childProcess In processTree
                                     If childProcess IsNot processToMonitor Then
                                         If Not childProcessSysInfo.ContainsKey(childProcess.Id) Then

@@ -13,6 +13,8 @@ Namespace VALSALOR.Tools.ProcessMonitoring.AbortConditionMonitoring
 
         Private ReadOnly contentToSearchFor As IEnumerable(Of String)
 
+        Private MaxSearchStringLength As Integer
+
         Public Sub New(pathWithFileMask_p As String,
                        directoryWithFilesToBeMonitored_p As DirectoryInfo,
                        filemaskForFilesToBeMonitored_p As String,

@@ -10,6 +10,8 @@ Namespace VALSALOR.Tools.ProcessMonitoring.AbortConditionMonitoring
 
         Private ReadOnly maximumTimespan_lp As TimeSpan
 
+        Private monitorSuspendUntilTimestamp As Date
+
         Public Sub New(pathWithFileMask_p As String,
                        directoryWithFilesToBeMonitored_p As DirectoryInfo,
                        filemaskForFilesToBeMonitored_p As String,

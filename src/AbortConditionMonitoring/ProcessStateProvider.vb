@@ -88,7 +88,7 @@ Public Class ProcessStateProvider : Implements IProcessStateProvider
                 ' the pointer and higher indices are older.
                 If memoryMeasuresPointer < 0 Then memoryMeasuresPointer = memoryMeasureCount - 1
             Loop While Not process.HasExited
-        Catch ex As Threading.ThreadAbortException
+        Catch ex As Threading.ThreadInterruptedException
             'end thread here
         Catch ex As Exception
             ' Any other error ends sampling after this warning; the averages then keep returning
@@ -190,13 +190,13 @@ Public Class ProcessStateProvider : Implements IProcessStateProvider
     End Function
 
     ''' <summary>
-    ''' Aborts the sampling thread and clears it, so Run can start a new one; the observed process
+    ''' Interrupts the sampling thread and clears it, so Run can start a new one; the observed process
     ''' is not disposed.
     ''' </summary>
     Public Sub Dispose() Implements IProcessStateProvider.Dispose
         If memoryAveragingThread IsNot Nothing Then
             'stop memory averaging thread
-            memoryAveragingThread.Abort()
+            memoryAveragingThread.Interrupt()
             memoryAveragingThread = Nothing
         End If
     End Sub

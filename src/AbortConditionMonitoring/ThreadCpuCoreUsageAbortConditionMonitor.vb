@@ -166,7 +166,7 @@ Public NotInheritable Class ThreadCpuCoreUsageAbortConditionMonitor : Implements
         End Get
     End Property
 
-    Public Function GetMonitorConditionsInfo() As List(Of String)
+    Public Function GetMonitorConditionsInfo() As List(Of String) Implements IAbortConditionMonitor.GetMonitorConditionsInfo
         Dim infos As New List(Of String)
         infos.Add($" - Thread Core Usage.: is higher then {usagePercent_lp}%  max. {maximumTimespan.TotalSeconds} Seconds")
         Return infos

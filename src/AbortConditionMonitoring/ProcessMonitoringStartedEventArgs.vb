@@ -1,0 +1,5 @@
+Namespace VALSALOR.Tools.ProcessMonitoring.AbortConditionMonitoring
+    Public Class ProcessMonitoringStartedEventArgs
+        Inherits EventArgs
+    End Class
+End Namespace
