@@ -185,6 +185,9 @@ Public Class ProcessExtensions
         ' ERR. Passing Nothing returns "".
         If process_p IsNot Nothing Then
             Dim isKilled As Boolean = False
+            ' Read while the process runs: a process object that has not read its name before the
+            ' process exits can no longer give it.
+            Dim processName As String = process_p.ProcessName
 
             'try 1) with o.s. process.kill()
             Try
@@ -192,11 +195,11 @@ Public Class ProcessExtensions
                 ' HasExited is read right after Kill, without waiting. If it is still False,
                 ' tskill is tried as well.
                 If process_p.HasExited Then
-                    sInfo = String.Format("{0} Process [{1}][{2}] killed [via Process.Kill()]: OK", Date.Now.ToString("dd.MM.yyyy HH:mm:ss"), process_p.Id, process_p.ProcessName)
+                    sInfo = String.Format("{0} Process [{1}][{2}] killed [via Process.Kill()]: OK", Date.Now.ToString("dd.MM.yyyy HH:mm:ss"), process_p.Id, processName)
                     isKilled = True
                 End If
             Catch ex As Exception
-                sInfo = String.Format("{0} Process [{1}][{2}] killed [via Process.Kill()]: EX: {3}", Date.Now.ToString("dd.MM.yyyy HH:mm:ss"), process_p.Id, process_p.ProcessName, ex.Message)
+                sInfo = String.Format("{0} Process [{1}][{2}] killed [via Process.Kill()]: EX: {3}", Date.Now.ToString("dd.MM.yyyy HH:mm:ss"), process_p.Id, processName, ex.Message)
             End Try
 
             'try 2)
@@ -211,11 +214,11 @@ Public Class ProcessExtensions
                     ' 3600 is milliseconds, so each helper command gets at most 3.6 s.
                     p.WaitForExit(3600)
                     If process_p Is Nothing OrElse process_p.HasExited Then
-                        sInfo = String.Format("{0} Process [{1}][{2}] killed [via tskill]: OK", Date.Now.ToString("dd.MM.yyyy HH:mm:ss"), process_p.Id, process_p.ProcessName)
+                        sInfo = String.Format("{0} Process [{1}][{2}] killed [via tskill]: OK", Date.Now.ToString("dd.MM.yyyy HH:mm:ss"), process_p.Id, processName)
                         isKilled = True
                     End If
                 Catch ex As Exception
-                    sInfo = String.Format("{0} Process [{1}][{2}] killed [via tskill]: EX: {3}", Date.Now.ToString("dd.MM.yyyy HH:mm:ss"), process_p.Id, process_p.ProcessName, ex.Message)
+                    sInfo = String.Format("{0} Process [{1}][{2}] killed [via tskill]: EX: {3}", Date.Now.ToString("dd.MM.yyyy HH:mm:ss"), process_p.Id, processName, ex.Message)
                 End Try
             End If
 
@@ -230,17 +233,17 @@ Public Class ProcessExtensions
                     p.Start()
                     p.WaitForExit(3600)
                     If process_p Is Nothing OrElse process_p.HasExited Then
-                        sInfo = String.Format("{0} Process [{1}][{2}] killed [via taskkill]: OK", Date.Now.ToString("dd.MM.yyyy HH:mm:ss"), process_p.Id, process_p.ProcessName)
+                        sInfo = String.Format("{0} Process [{1}][{2}] killed [via taskkill]: OK", Date.Now.ToString("dd.MM.yyyy HH:mm:ss"), process_p.Id, processName)
                         isKilled = True
                     End If
                 Catch ex As Exception
-                    sInfo = String.Format("{0} Process [{1}][{2}] killed [via taskkill]: EX: {3}", Date.Now.ToString("dd.MM.yyyy HH:mm:ss"), process_p.Id, process_p.ProcessName, ex.Message)
+                    sInfo = String.Format("{0} Process [{1}][{2}] killed [via taskkill]: EX: {3}", Date.Now.ToString("dd.MM.yyyy HH:mm:ss"), process_p.Id, processName, ex.Message)
                 End Try
             End If
 
 
             If Not isKilled Then
-                sInfo = String.Format("{0} Process [{1}][{2}] killed: ERR", Date.Now.ToString("dd.MM.yyyy HH:mm:ss"), process_p.Id, process_p.ProcessName)
+                sInfo = String.Format("{0} Process [{1}][{2}] killed: ERR", Date.Now.ToString("dd.MM.yyyy HH:mm:ss"), process_p.Id, processName)
             End If
 
 
