@@ -1,0 +1,29 @@
+Namespace VALSALOR.Tools.ProcessMonitoring.Tests
+    ''' <summary>
+    ''' Processes and folders of the tests' own.
+    ''' </summary>
+    Public Module TestProcesses
+
+        ''' <summary>
+        ''' A copy of sleep under a name no other process has, so a search by name finds only it.
+        ''' </summary>
+        Public Function CopyOfSleep(Optional name As String = Nothing) As String
+            If name Is Nothing Then name = "pm" & Guid.NewGuid().ToString("N").Substring(0, 8)
+            Dim path As String = IO.Path.Combine(NewFolder(), name)
+            IO.File.Copy("/bin/sleep", path)
+            IO.File.SetUnixFileMode(path, IO.UnixFileMode.UserRead Or IO.UnixFileMode.UserWrite Or IO.UnixFileMode.UserExecute)
+            Return path
+        End Function
+
+        Public Function NewFolder() As String
+            Return IO.Directory.CreateTempSubdirectory("pmtest").FullName
+        End Function
+
+        Public Function SettingsForId(processId As Integer) As Configuration.MonitoringSettings
+            Dim settings As New Configuration.MonitoringSettings
+            settings.ProcessSpecification.ProcessId = processId
+            Return settings
+        End Function
+
+    End Module
+End Namespace
