@@ -19,9 +19,10 @@ Public NotInheritable Class ThreadCpuCoreUsageAbortConditionMonitor : Implements
 
     Private processToMonitor As IProcessStateProvider
     ''' <summary>
-    ''' Keyed by thread id. Only the monitoring thread adds and removes entries.
+    ''' Keyed by thread id. Only the monitoring thread adds and removes entries; other threads read
+    ''' them meanwhile, so the dictionary is a concurrent one, whose Values is a snapshot.
     ''' </summary>
-    Private SingleThreadMonitors As New Generic.Dictionary(Of Integer, SingleThreadCpuCoreUsageAbortConditionMonitor)
+    Private SingleThreadMonitors As Generic.IDictionary(Of Integer, SingleThreadCpuCoreUsageAbortConditionMonitor) = New Concurrent.ConcurrentDictionary(Of Integer, SingleThreadCpuCoreUsageAbortConditionMonitor)
     Private usagePercent_lp As Double
     Private maximumTimespan As TimeSpan
     Private averagingTimespan As TimeSpan
