@@ -1,3 +1,7 @@
+' Tests start processes and measure their CPU share: run them one at a time, so they do not
+' compete for the cores.
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+
 Namespace VALSALOR.Tools.ProcessMonitoring.Tests
     ''' <summary>
     ''' Processes and folders of the tests' own.
@@ -13,6 +17,13 @@ Namespace VALSALOR.Tools.ProcessMonitoring.Tests
             IO.File.Copy("/bin/sleep", path)
             IO.File.SetUnixFileMode(path, IO.UnixFileMode.UserRead Or IO.UnixFileMode.UserWrite Or IO.UnixFileMode.UserExecute)
             Return path
+        End Function
+
+        ''' <summary>
+        ''' A shell that keeps one core busy.
+        ''' </summary>
+        Public Function StartBusy() As Process
+            Return Process.Start("sh", "-c ""while :; do :; done""")
         End Function
 
         Public Function NewFolder() As String
