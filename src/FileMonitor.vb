@@ -283,7 +283,7 @@ Public Class FileMonitor : Implements IFileMonitor
     ''' <returns>Boolean,true if a matching path is found.</returns>
     ''' <remarks></remarks>
     Public Shared Function WildcardFileExists(path As String) As Boolean
-        Return Not String.IsNullOrEmpty(GetFirstMatchingFile(path))
+        Return File.Exists(GetFirstMatchingFile(path))
     End Function
 
     Private Sub TailFileChanges()
