@@ -16,11 +16,7 @@ Namespace VALSALOR.Tools.ProcessMonitoring.Tests
         End Function
 
         Private Shared Function Fires(monitor As IAbortConditionMonitor, seconds As Double) As Boolean
-            Dim deadline As Date = Date.Now.AddSeconds(seconds)
-            Do Until monitor.AbortConditionTriggered OrElse Date.Now > deadline
-                Threading.Thread.Sleep(50)
-            Loop
-            Return monitor.AbortConditionTriggered
+            Return WaitUntil(Function() monitor.AbortConditionTriggered, seconds)
         End Function
 
         Private Shared Function CpuRules(configure As Func(Of CpuUsageRules, UsageTriggerRule), units As Double, seconds As Double) As TerminationTriggerRules

@@ -27,14 +27,6 @@ Namespace VALSALOR.Tools.ProcessMonitoring.Tests
             Public Function Messages() As List(Of String)
                 Return Events.Where(Function(e) e.Message IsNot Nothing).Select(Function(e) e.Message).ToList()
             End Function
-
-            Public Shared Function WaitUntil(condition As Func(Of Boolean), Optional seconds As Double = 10) As Boolean
-                Dim deadline As Date = Date.Now.AddSeconds(seconds)
-                Do Until condition() OrElse Date.Now > deadline
-                    Threading.Thread.Sleep(50)
-                Loop
-                Return condition()
-            End Function
         End Class
 
         <Theory>
@@ -49,7 +41,7 @@ Namespace VALSALOR.Tools.ProcessMonitoring.Tests
                 IO.File.AppendAllText(log, "four" & vbCrLf & "five")
 
                 Dim expected As String() = If(tailFromBeginning, {"one", "two", "three", "four", "five"}, {"four", "five"})
-                Assert.True(Recorder.WaitUntil(Function() recorder.Lines().Count >= expected.Length))
+                Assert.True(WaitUntil(Function() recorder.Lines().Count >= expected.Length))
                 Threading.Thread.Sleep(1500)
                 Assert.Equal(expected, recorder.Lines())
                 Assert.Equal(FileMonitoringEventKind.Started, recorder.Kinds().First())
@@ -66,7 +58,7 @@ Namespace VALSALOR.Tools.ProcessMonitoring.Tests
                 monitor.StartMonitoring(False, 500)
                 IO.File.WriteAllText(log, "short" & vbLf)
 
-                Assert.True(Recorder.WaitUntil(Function() recorder.Lines().Contains("short")))
+                Assert.True(WaitUntil(Function() recorder.Lines().Contains("short")))
             End Using
         End Sub
 
@@ -122,7 +114,7 @@ Namespace VALSALOR.Tools.ProcessMonitoring.Tests
                 IO.File.WriteAllText(IO.Path.Combine(folder, "other.txt"), "not this" & vbLf)
                 IO.File.WriteAllText(IO.Path.Combine(folder, created), "hello" & vbLf)
 
-                Assert.True(Recorder.WaitUntil(Function() recorder.Lines().Contains("hello")))
+                Assert.True(WaitUntil(Function() recorder.Lines().Contains("hello")))
                 Assert.Equal({"hello"}, recorder.Lines())
                 Assert.Equal(IO.Path.Combine(folder, created), recorder.Events.Last().FilePath)
             End Using
@@ -136,7 +128,7 @@ Namespace VALSALOR.Tools.ProcessMonitoring.Tests
                 Assert.Equal(1, recorder.Events.Single().WaitSeconds)
                 Assert.False(monitor.StopProcessMonitoring)
 
-                Assert.True(Recorder.WaitUntil(Function() monitor.StopProcessMonitoring, 5))
+                Assert.True(WaitUntil(Function() monitor.StopProcessMonitoring, 5))
                 Assert.Contains("File was not found within 1 seconds!", recorder.Messages())
                 Assert.Contains(FileMonitoringEventKind.StoppedWaitMonitoring, recorder.Kinds())
             End Using
@@ -153,9 +145,9 @@ Namespace VALSALOR.Tools.ProcessMonitoring.Tests
                 monitor.StartMonitoring()
                 IO.File.Delete(log)
 
-                Assert.True(Recorder.WaitUntil(Function() recorder.Kinds().Contains(FileMonitoringEventKind.StoppedMonitoring)))
+                Assert.True(WaitUntil(Function() recorder.Kinds().Contains(FileMonitoringEventKind.StoppedMonitoring)))
                 Assert.Equal({FileMonitoringEventKind.Started, FileMonitoringEventKind.Deleted, FileMonitoringEventKind.StoppedMonitoring}, recorder.Kinds())
-                Assert.True(Recorder.WaitUntil(Function() monitor.StopProcessMonitoring = useCMMStopMethod))
+                Assert.True(WaitUntil(Function() monitor.StopProcessMonitoring = useCMMStopMethod))
             End Using
         End Sub
 
@@ -169,7 +161,7 @@ Namespace VALSALOR.Tools.ProcessMonitoring.Tests
                 IO.File.Move(log, log & ".old")
                 unnamed.StartMonitoring()
 
-                Assert.True(Recorder.WaitUntil(Function() recorder.Kinds().Contains(FileMonitoringEventKind.StoppedMonitoring)))
+                Assert.True(WaitUntil(Function() recorder.Kinds().Contains(FileMonitoringEventKind.StoppedMonitoring)))
                 Assert.Equal({"The file was renamed."}, recorder.Messages())
                 Assert.False(monitor.StopProcessMonitoring)
                 Assert.Equal({"Cannot monitor file, FilePath property is null or empty."}, unnamedRecorder.Messages())

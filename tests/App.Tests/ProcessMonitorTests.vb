@@ -135,7 +135,7 @@ Namespace VALSALOR.Tools.ProcessMonitoring.Tests
         Public Sub MonitorConditionsInfoListsEachRuleDuringAndAfterRun()
             Using sleeper As Process = Process.Start("sleep", "2")
                 Dim settings As MonitoringSettings = SettingsForId(sleeper.Id)
-                settings.TerminationTriggerRules.runtimeLimit = TimeSpan.FromSeconds(60)
+                settings.TerminationTriggerRules.runtimeLimit = TimeSpan.FromHours(2)
                 settings.TerminationTriggerRules.MemoryUsage.HighMb.units = 100000
                 settings.TerminationTriggerRules.MemoryUsage.HighMb.timespan = TimeSpan.FromSeconds(30)
                 settings.TerminationTriggerRules.MemoryUsage.HighMb.averagingTimespan = TimeSpan.FromSeconds(1)
@@ -147,9 +147,9 @@ Namespace VALSALOR.Tools.ProcessMonitoring.Tests
 
                 For Each info As List(Of String) In {during, pm.MonitorConditionsInfo}
                     Assert.Equal(6, info.Count)
-                    Assert.Equal(" - Runtime Limit.....: process is active  max. 60 Seconds", info(0))
+                    Assert.Equal(" - Runtime Limit.....: process is active  max. 7200 Seconds", info(0))
                     Assert.Matches("^ - End Time Limit....: \d\d\.\d\d\.\d{4} \d\d:\d\d:\d\d$", info(1))
-                    Assert.Matches("^ - Max Remaining Time: 0 d, 0 hr, \d+ min, \d+ sec$", info(2))
+                    Assert.Matches("^ - Max Remaining Time: 0 d, 1 hr, \d+ min, \d+ sec$", info(2))
                     Assert.Equal(" - Memory Usage......: totalWorkingSet higherThen 100000MB  max. 30 Seconds", info(3))
                 Next
             End Using

@@ -26,6 +26,17 @@ Namespace VALSALOR.Tools.ProcessMonitoring.Tests
             Return Process.Start("sh", "-c ""while :; do :; done""")
         End Function
 
+        ''' <summary>
+        ''' Waits until the condition holds or the seconds have passed, and tells whether it holds.
+        ''' </summary>
+        Public Function WaitUntil(condition As Func(Of Boolean), Optional seconds As Double = 10) As Boolean
+            Dim deadline As Date = Date.Now.AddSeconds(seconds)
+            Do Until condition() OrElse Date.Now > deadline
+                Threading.Thread.Sleep(50)
+            Loop
+            Return condition()
+        End Function
+
         Public Function NewFolder() As String
             Return IO.Directory.CreateTempSubdirectory("pmtest").FullName
         End Function
