@@ -9,10 +9,7 @@ Namespace VALSALOR.Tools.ProcessMonitoring.Tests
         ''' A copy of sh under the given name that waits with the given arguments on its command line.
         ''' </summary>
         Private Shared Function StartNamed(name As String, ParamArray arguments As String()) As Process
-            Dim path As String = IO.Path.Combine(NewFolder(), name)
-            IO.File.Copy("/bin/sh", path)
-            IO.File.SetUnixFileMode(path, IO.UnixFileMode.UserRead Or IO.UnixFileMode.UserExecute)
-            Return Process.Start(path, {"-c", "sleep 60; :"}.Concat(arguments))
+            Return Process.Start(CopyOf("/bin/sh", name), {"-c", "sleep 60; :"}.Concat(arguments))
         End Function
 
         Private Shared Function TeamcenterLog(serverId As String) As IFileMonitor
@@ -133,7 +130,7 @@ Namespace VALSALOR.Tools.ProcessMonitoring.Tests
 
         <Fact>
         Public Sub SolidWorksProcessesAreEndedAfterTheRun()
-            Using solidWorks As Process = Process.Start(CopyOfSleep("SLDWORKS"), "60"), sleeper As Process = Process.Start("sleep", "1")
+            Using solidWorks As Process = Process.Start(CopyOf("/bin/sleep", "SLDWORKS"), "60"), sleeper As Process = Process.Start("sleep", "1")
                 Dim settings As MonitoringSettings = SettingsForId(sleeper.Id)
                 settings.CMMStopSolidWorksOnEnd = True
 

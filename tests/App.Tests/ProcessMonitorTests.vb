@@ -30,7 +30,7 @@ Namespace VALSALOR.Tools.ProcessMonitoring.Tests
 
         <Fact>
         Public Sub WaitsForProcessByNameWithAnyParent()
-            Dim path As String = CopyOfSleep()
+            Dim path As String = CopyOf("/bin/sleep")
             Dim settings As New MonitoringSettings
             settings.ProcessSpecification.ProcessName = IO.Path.GetFileName(path)
             settings.ProcessSpecification.parentProcessId = -1

@@ -9,12 +9,13 @@ Namespace VALSALOR.Tools.ProcessMonitoring.Tests
     Public Module TestProcesses
 
         ''' <summary>
-        ''' A copy of sleep under a name no other process has, so a search by name finds only it.
+        ''' A copy of a program under the given name, by default one no other process has, so a search
+        ''' by name finds only it.
         ''' </summary>
-        Public Function CopyOfSleep(Optional name As String = Nothing) As String
+        Public Function CopyOf(program As String, Optional name As String = Nothing) As String
             If name Is Nothing Then name = "pm" & Guid.NewGuid().ToString("N").Substring(0, 8)
             Dim path As String = IO.Path.Combine(NewFolder(), name)
-            IO.File.Copy("/bin/sleep", path)
+            IO.File.Copy(program, path)
             IO.File.SetUnixFileMode(path, IO.UnixFileMode.UserRead Or IO.UnixFileMode.UserWrite Or IO.UnixFileMode.UserExecute)
             Return path
         End Function
