@@ -77,9 +77,11 @@ namespace VALSALOR.Tools.ProcessMonitoring.AbortConditionMonitoring
             if (monitoringThread == null)
             {
                 log.Debug("starting monitoring thread now");
-                // The triggered flag is cleared here without taking its lock, since no monitoring
-                // thread is running yet.
+                // The triggered and stop flags and the true-since timestamp are cleared here without
+                // taking their locks, since no monitoring thread is running yet.
                 AbortConditionTriggered_lp = false;
+                stopMonitoringRequested_lp = false;
+                abortConditionTrueSince_lp = DateTime.MinValue;
                 monitoringThread = new Thread(StartMonitoring);
                 monitoringThread.Start();
             }

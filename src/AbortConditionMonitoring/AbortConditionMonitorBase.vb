@@ -68,9 +68,11 @@ Public MustInherit Class AbortConditionMonitorBase : Implements IAbortConditionM
         ' ignored with a warning.
         If monitoringThread Is Nothing Then
             log.Debug("starting monitoring thread now")
-            ' The triggered flag is cleared here without taking its lock, since no monitoring
-            ' thread is running yet.
+            ' The triggered and stop flags and the true-since timestamp are cleared here without
+            ' taking their locks, since no monitoring thread is running yet.
             AbortConditionTriggered_lp = False
+            stopMonitoringRequested_lp = False
+            abortConditionTrueSince_lp = DateTime.MinValue
             monitoringThread = New Threading.Thread(AddressOf StartMonitoring)
             monitoringThread.Start()
         Else

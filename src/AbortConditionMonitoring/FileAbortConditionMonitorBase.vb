@@ -66,6 +66,7 @@ Public MustInherit Class FileAbortConditionMonitorBase
     ' remains, so StopMonitoring must be called before starting again.
     If monitoringThread Is Nothing Then
       log.Debug("starting monitoring thread now")
+      StopMonitoringRequested = False
       monitoringThread = New Thread(AddressOf StartMonitoring)
       monitoringThread.Start()
     Else
@@ -105,7 +106,9 @@ Public MustInherit Class FileAbortConditionMonitorBase
       For Each previousFileToMonitor In existingFilesToMonitorCopy
         If Not currentExistingFiles.Contains(previousFileToMonitor) Then
           log.Info("Removing no longer existing file [{0}] from content check.", previousFileToMonitor)
-          filesToMonitor_lp.Remove(previousFileToMonitor)
+          SyncLock filesToMonitor_lp
+            filesToMonitor_lp.Remove(previousFileToMonitor)
+          End SyncLock
         End If
       Next
 
@@ -115,14 +118,16 @@ Public MustInherit Class FileAbortConditionMonitorBase
         ' before the check runs.
         If Not filesToMonitor_lp.Contains(currentExistingFile) Then
           log.Info("Including file [{0}] to content check.", currentExistingFile)
-          filesToMonitor_lp.Add(currentExistingFile)
+          SyncLock filesToMonitor_lp
+            filesToMonitor_lp.Add(currentExistingFile)
+          End SyncLock
         End If
       Next
 
       If Me.GetCurrentMonitorAbortConditionState Then
         ' monitor found files matching condition
-        RaiseEvent AbortConditionMonitorTriggered(Me, New AbortConditionMonitorTriggeredEventArgs(True, GetFriendlyName, GetParamsString))
         Me.abortConditionTriggered_lp = True
+        RaiseEvent AbortConditionMonitorTriggered(Me, New AbortConditionMonitorTriggeredEventArgs(True, GetFriendlyName, GetParamsString))
         Exit Do
       End If
 
@@ -178,7 +183,11 @@ Public MustInherit Class FileAbortConditionMonitorBase
                                            SearchOption.TopDirectoryOnly)
     monitorConditionsInfo.Add($"     dir and filemask: {pathWithFileMask_lp}")
     monitorConditionsInfo.Add($"using dir search opt.: {searchOption.ToString()}")
-    Dim monitoredFilesCurrentlyFound As ICollection(Of String) = FilesToMonitorCollection
+    Dim monitoredFilesCurrentlyFound As ICollection(Of String)
+    ' The monitoring thread changes the list meanwhile, so a copy is taken under its lock.
+    SyncLock filesToMonitor_lp
+      monitoredFilesCurrentlyFound = New List(Of String)(FilesToMonitorCollection)
+    End SyncLock
     If monitoredFilesCurrentlyFound.Count > 0 Then
       For Each monitoredFileCurrentlyFound In monitoredFilesCurrentlyFound
         ' Only file names are listed, so files with the same name in different subfolders look

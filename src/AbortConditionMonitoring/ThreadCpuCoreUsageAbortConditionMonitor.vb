@@ -44,6 +44,7 @@ Public NotInheritable Class ThreadCpuCoreUsageAbortConditionMonitor : Implements
         ' StopMonitoring makes starting possible again.
         If monitoringThread Is Nothing Then
             log.Debug("starting monitoring thread now")
+            StopMonitoringRequested = False
             monitoringThread = New Threading.Thread(AddressOf StartMonitorProcessThreads)
             monitoringThread.Start()
         Else
@@ -102,11 +103,11 @@ Public NotInheritable Class ThreadCpuCoreUsageAbortConditionMonitor : Implements
                     threadProvider.Initialize(thread, processToMonitor)
                     Dim singleThreadMonitor As New SingleThreadCpuCoreUsageAbortConditionMonitor(processToMonitor, threadProvider, usagePercent_lp, maximumTimespan, averagingTimespan)
                     Me.SingleThreadMonitors.Add(thread.Id, singleThreadMonitor)
-                    singleThreadMonitor.StartMonitoringAsync()
 
                     'forward events
                     AddHandler singleThreadMonitor.ProcessMonitoringStarted, AddressOf SingleThreadMonitorProcessMonitoringStarted
                     AddHandler singleThreadMonitor.AbortConditionMonitorTriggered, AddressOf SingleThreadMonitorAbortConditionMonitorTriggered
+                    singleThreadMonitor.StartMonitoringAsync()
                 End If
             Next
 
@@ -174,14 +175,14 @@ Public NotInheritable Class ThreadCpuCoreUsageAbortConditionMonitor : Implements
     End Function
 
     ''' <summary>
-    ''' Child monitors are disposed first, then the loop is stopped. StopMonitoring logs a warning
-    ''' if monitoring was never started or is already stopped.
+    ''' The loop is stopped first, so no child monitor is added after the children are disposed.
+    ''' StopMonitoring logs a warning if monitoring was never started or is already stopped.
     ''' </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
+        StopMonitoring()
         For Each singleThreadMonitor As SingleThreadCpuCoreUsageAbortConditionMonitor In Me.SingleThreadMonitors.Values
             singleThreadMonitor.Dispose()
         Next
-        StopMonitoring()
     End Sub
 End Class
 End Namespace

@@ -194,6 +194,51 @@ Namespace VALSALOR.Tools.ProcessMonitoring.Tests
         End Sub
 
         <Fact>
+        Public Sub StoppedAndRestartedRulesWatchAgain()
+            Dim folder As String = NewFolder()
+            Using sleeper As Process = Process.Start("sleep", "60"), stopSpinning As New Threading.ManualResetEventSlim,
+                  runtime As IAbortConditionMonitor = StartMonitor(sleeper, New TerminationTriggerRules With {.runtimeLimit = TimeSpan.FromSeconds(1)}),
+                  content As IAbortConditionMonitor = StartMonitor(sleeper, ContentRules(folder)),
+                  threads As IAbortConditionMonitor = StartMonitor(Process.GetCurrentProcess(), CpuRules(Function(c) c.ThreadCpuCoreHighPercent, 20, 1))
+                Threading.Thread.Sleep(500)
+                For Each monitor As IAbortConditionMonitor In {runtime, content, threads}
+                    monitor.StopMonitoring()
+                    monitor.StartMonitoringAsync()
+                Next
+                ' A thread that starts only now is found only by the restarted thread rule's scans.
+                Dim spinner As New Threading.Thread(Sub()
+                                                        Do Until stopSpinning.IsSet
+                                                        Loop
+                                                    End Sub)
+                spinner.Start()
+                IO.File.WriteAllText(IO.Path.Combine(folder, "job.log"), "FATAL" & vbLf)
+                Try
+                    Assert.True(Fires(runtime, 5))
+                    Assert.True(Fires(content, 5))
+                    Assert.True(Fires(threads, 10))
+                Finally
+                    stopSpinning.Set()
+                    spinner.Join()
+                    sleeper.Kill()
+                End Try
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub MemoryRuleOnAnEndedProcessDoesNotEndTheProgram()
+            Using ended As Process = Process.Start("true")
+                ended.WaitForExit()
+                Dim rules As New TerminationTriggerRules
+                rules.MemoryUsage.HighMb.units = 0.01
+                ' The sampling thread reads the process's memory as soon as the rule is built.
+                Using monitor As IAbortConditionMonitor = New AbortConditionMonitorFactory().GetAbortConditionMonitor(ended, rules)
+                    monitor.StartMonitoringAsync()
+                    Assert.False(Fires(monitor, 1))
+                End Using
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub RuntimeLimitFiresOnlyAfterTheLimit()
             Using sleeper As Process = Process.Start("sleep", "60")
                 Using monitor As IAbortConditionMonitor = StartMonitor(sleeper, New TerminationTriggerRules With {.runtimeLimit = TimeSpan.FromSeconds(1)})
@@ -251,12 +296,15 @@ Namespace VALSALOR.Tools.ProcessMonitoring.Tests
             Dim folder As String = NewFolder()
             Dim log As String = IO.Path.Combine(folder, "job.log")
             Using sleeper As Process = Process.Start("sleep", "60"), monitor As IAbortConditionMonitor = StartMonitor(sleeper, ContentRules(folder))
+                Dim reasonInTheEvent As String = Nothing
+                AddHandler monitor.AbortConditionMonitorTriggered, Sub(s, e) reasonInTheEvent = monitor.AbortReason
                 IO.File.WriteAllText(log, "all is well" & vbLf)
                 Assert.False(Fires(monitor, 2.5))
                 IO.File.AppendAllText(log, "FATAL: out of paper" & vbLf)
 
                 Assert.True(Fires(monitor, 5))
                 Assert.Equal($"file {log} contains the string ""FATAL""", monitor.AbortReason)
+                Assert.Equal(monitor.AbortReason, reasonInTheEvent)
                 sleeper.Kill()
             End Using
         End Sub
@@ -271,6 +319,21 @@ Namespace VALSALOR.Tools.ProcessMonitoring.Tests
             Using sleeper As Process = Process.Start("sleep", "60"), monitor As IAbortConditionMonitor = StartMonitor(sleeper, rules)
                 Assert.False(Fires(monitor, 2.5))
                 IO.File.WriteAllText(log, "ABORT" & vbLf)
+
+                Assert.True(Fires(monitor, 5))
+                sleeper.Kill()
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub TextWrittenWhileTheFileWasLockedIsReadOnceItIsFree()
+            Dim folder As String = NewFolder()
+            Using sleeper As Process = Process.Start("sleep", "60"), monitor As IAbortConditionMonitor = StartMonitor(sleeper, ContentRules(folder))
+                Using locked As New IO.FileStream(IO.Path.Combine(folder, "job.log"), IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.None)
+                    locked.Write(Text.Encoding.ASCII.GetBytes("ABORT" & vbLf))
+                    locked.Flush()
+                    Assert.False(Fires(monitor, 2.5))
+                End Using
 
                 Assert.True(Fires(monitor, 5))
                 sleeper.Kill()
