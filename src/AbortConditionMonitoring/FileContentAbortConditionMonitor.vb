@@ -146,8 +146,10 @@ Namespace VALSALOR.Tools.ProcessMonitoring.AbortConditionMonitoring
                 errorCounter = 0
 
             Catch ex As Exception
-                ' Counts consecutive failures. Any failure is treated as no match.
+                ' Counts consecutive failures. Any failure is treated as no match, and the next
+                ' check reads the file again.
                 errorCounter += 1
+                If fileContentDictionary.ContainsKey(file_DPNE_p) Then fileContentDictionary(file_DPNE_p).lastFileWriteTime = Date.MinValue
                 ' Failures up to the tenth in a row are logged only at Debug. From the eleventh on
                 ' they are logged at Warn.
                 If errorCounter > 10 Then
