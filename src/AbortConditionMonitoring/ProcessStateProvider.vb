@@ -61,15 +61,15 @@ Public Class ProcessStateProvider : Implements IProcessStateProvider
     ''' passed are not pulled towards zero.
     ''' </summary>
     Private Sub MemoryAveraging()
-        'initialize measures array with current value
-        totalMemoryMeasures(0) = process.WorkingSet64 / (1024 * 1024)
-        privateMemoryMeasures(0) = process.PrivateMemorySize64 / (1024 * 1024)
-        For i As Integer = 1 To 2 * memoryMeasureCount - 1
-            totalMemoryMeasures(i) = totalMemoryMeasures(0)
-            privateMemoryMeasures(i) = privateMemoryMeasures(0)
-        Next
-
         Try
+            'initialize measures array with current value
+            totalMemoryMeasures(0) = process.WorkingSet64 / (1024 * 1024)
+            privateMemoryMeasures(0) = process.PrivateMemorySize64 / (1024 * 1024)
+            For i As Integer = 1 To 2 * memoryMeasureCount - 1
+                totalMemoryMeasures(i) = totalMemoryMeasures(0)
+                privateMemoryMeasures(i) = privateMemoryMeasures(0)
+            Next
+
             Do
                 'get new current value and copy it to the extended array
                 process.Refresh()
@@ -83,10 +83,9 @@ Public Class ProcessStateProvider : Implements IProcessStateProvider
                 Threading.Thread.Sleep(TimeSpan.FromSeconds(1 / memoryMeasureCountPerSecond))
 
                 'decrement pointer
-                memoryMeasuresPointer -= 1
                 ' The pointer moves downwards and wraps from 0 to 599, so the newest sample is at
-                ' the pointer and higher indices are older.
-                If memoryMeasuresPointer < 0 Then memoryMeasuresPointer = memoryMeasureCount - 1
+                ' the pointer and higher indices are older. It is set once, so a reader never sees -1.
+                memoryMeasuresPointer = If(memoryMeasuresPointer = 0, memoryMeasureCount - 1, memoryMeasuresPointer - 1)
             Loop While Not process.HasExited
         Catch ex As Threading.ThreadInterruptedException
             'end thread here
