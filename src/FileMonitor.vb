@@ -19,9 +19,14 @@ Public Class FileMonitor : Implements IFileMonitor
 
     Private Property FileSearchMask_DPNE As String
     Private Property FileWaitSearchTime_sec As Integer = -1
+    Private Property TailForceTime_ms As Integer = 5000
     Private Property fileFound As Boolean = False
 
     Private LastReadPosition As Long
+    ''' <summary>
+    ''' Keeps the bytes of a character that a read split, so the next read completes it.
+    ''' </summary>
+    Private TailDecoder As Decoder
 
     Private FileWatcher As FileSystemWatcher
     Private FileWaitWatcher As FileSystemWatcher
@@ -64,6 +69,7 @@ Public Class FileMonitor : Implements IFileMonitor
                                 Optional processToMonitorStartTime_p As DateTime = Nothing) Implements IFileMonitor.StartMonitoring
 
         FileWaitSearchTime_sec = fileWaitSearchTime_sec_p
+        TailForceTime_ms = tailForceMilliseconds
 
         If String.IsNullOrEmpty(FileSearchMask_DPNE) Then
             Dim msg As String = "Cannot monitor file, FilePath property is null or empty."
@@ -177,14 +183,14 @@ Public Class FileMonitor : Implements IFileMonitor
 
     ''' <summary>
     ''' With wildcards the name is matched using VB Like, which also treats #, [ and ] as pattern
-    ''' characters.
+    ''' characters. Only the file name is matched, also for a file created in a subfolder.
     ''' </summary>
     Private Sub FileCreatedHandler(ByVal sender As Object, ByVal e As FileSystemEventArgs)
         Dim strFN As String = System.IO.Path.GetFileName(FileSearchMask_DPNE)
         If FileMonitor.ContainsWildcards(strFN) Then
-            fileFound = e.Name Like strFN
+            fileFound = System.IO.Path.GetFileName(e.Name) Like strFN
         Else
-            fileFound = (e.Name = strFN)
+            fileFound = (System.IO.Path.GetFileName(e.Name) = strFN)
         End If
 
         If fileFound Then
@@ -200,8 +206,8 @@ Public Class FileMonitor : Implements IFileMonitor
             FileWaitWatcher.Dispose()
             FileWaitWatcher = Nothing
             ' Reads from the start so that content written before the watcher attached is not
-            ' lost.
-            StartMonitoring(True, 5000, -1)
+            ' lost, with the caller's force tail interval.
+            StartMonitoring(True, TailForceTime_ms, -1)
         End If
     End Sub
     ''' <summary>
@@ -270,6 +276,7 @@ Public Class FileMonitor : Implements IFileMonitor
                 End If
             End If
         Catch ex As Exception
+            log.Warn(ex, "Cannot search for files matching {0}: {1}", File_DPNE_p, ex.Message)
         End Try
 
         strResult = File_DPNE_p
@@ -314,16 +321,19 @@ Public Class FileMonitor : Implements IFileMonitor
                     ' A file shorter than what was already read is treated as rolled over and is
                     ' re-read from offset 0.
                     LastReadPosition = 0
+                    TailDecoder = Nothing
                 End If
 
                 If (fs.Length > LastReadPosition) Then
 
                     ' Get the encoding of the file
                     Dim enc As System.Text.Encoding = DetectFileEncoding(fs)
+                    If TailDecoder Is Nothing Then TailDecoder = enc.GetDecoder()
 
                     Dim bytesRead As Integer
                     ' Read a maximum of 10K of bytes
                     Dim bytes(10240 - 1) As Byte
+                    Dim chars(enc.GetMaxCharCount(bytes.Length) - 1) As Char
                     ' Read from last read position
                     fs.Seek(LastReadPosition, SeekOrigin.Begin)
                     ' Reads 10 KB chunks until a short read. For example, 25,000 new bytes are
@@ -335,7 +345,7 @@ Public Class FileMonitor : Implements IFileMonitor
                         ' Update last read position
                         LastReadPosition += bytesRead
                         ' Convert., then append the data
-                        sb.Append(enc.GetString(bytes, 0, bytesRead))
+                        sb.Append(chars, 0, TailDecoder.GetChars(bytes, 0, bytesRead, chars, 0))
                     Loop While (bytesRead = bytes.Length)
                 End If
 
@@ -391,7 +401,7 @@ Public Class FileMonitor : Implements IFileMonitor
 
     ''' <summary>
     ''' Reads the byte order mark at offset 0. Without a BOM, including files shorter than 4 bytes,
-    ''' ASCII is used, and non-ASCII bytes decode as '?'.
+    ''' UTF-8 is used.
     ''' </summary>
     Private Function DetectFileEncoding(ByVal fs As FileStream) As Encoding
 
@@ -400,11 +410,12 @@ Public Class FileMonitor : Implements IFileMonitor
 
         If bom(0) = &H2B AndAlso bom(1) = &H2F AndAlso bom(2) = &H76 Then Return Encoding.UTF7
         If bom(0) = &HEF AndAlso bom(1) = &HBB AndAlso bom(2) = &HBF Then Return Encoding.UTF8
+        If bom(0) = &HFF AndAlso bom(1) = &HFE AndAlso bom(2) = 0 AndAlso bom(3) = 0 Then Return Encoding.UTF32 ' UTF-32 LE
         If bom(0) = &HFF AndAlso bom(1) = &HFE Then Return Encoding.Unicode                     ' UTF-16LE
         If bom(0) = &HFE AndAlso bom(1) = &HFF Then Return Encoding.BigEndianUnicode            ' UTF-16 BE
-        If bom(0) = 0 AndAlso bom(1) = 0 AndAlso bom(2) = &HFE AndAlso bom(3) = &HFF Then Return Encoding.UTF32
+        If bom(0) = 0 AndAlso bom(1) = 0 AndAlso bom(2) = &HFE AndAlso bom(3) = &HFF Then Return New UTF32Encoding(True, True) ' UTF-32 BE
 
-        Return Encoding.ASCII
+        Return Encoding.UTF8
     End Function
 
     ''' <summary>

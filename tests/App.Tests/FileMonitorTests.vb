@@ -104,8 +104,11 @@ Namespace VALSALOR.Tools.ProcessMonitoring.Tests
         <Theory>
         <InlineData("job.log", "job.log")>
         <InlineData("job*.log", "job7.log")>
+        <InlineData("\.\/job*.log", "\.\/sub/job7.log")>
         Public Sub MissingFileIsTailedFromItsStartOnceCreated(mask As String, created As String)
             Dim folder As String = NewFolder()
+            ' A \.\ folder in the mask makes the wait take in its subfolders.
+            IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(IO.Path.Combine(folder, created)))
             Using monitor As New FileMonitor(IO.Path.Combine(folder, mask), False, False)
                 Dim recorder As New Recorder(monitor)
                 monitor.StartMonitoring()
