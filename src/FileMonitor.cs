@@ -41,6 +41,9 @@ namespace VALSALOR.Tools.ProcessMonitoring
 		private System.IO.FileSystemWatcher FileWatcher;
 		private System.IO.FileSystemWatcher FileWaitWatcher;
 		private long LastReadPosition;
+		// Keeps the bytes of a character that a read split, so the next read completes it.
+		private System.Text.Decoder TailDecoder;
+		private int TailForceTime_ms = 5000;
 		private System.Timers.Timer ForceTailTimer;
 		private bool _fileFound;
 		private bool fileFound
@@ -110,6 +113,7 @@ namespace VALSALOR.Tools.ProcessMonitoring
 
 		public void StartMonitoring(bool tailFromBeginning = false, int tailForceMilliseconds = 5000, int fileWaitSearchTime_sec_p = -1, DateTime processToMonitorStartTime_p = default (DateTime)) {
 			FileWaitSearchTime_sec = fileWaitSearchTime_sec_p;
+			TailForceTime_ms = tailForceMilliseconds;
 			
 			// An empty mask is reported to subscribers instead of throwing, and nothing is
 			// watched.
@@ -221,12 +225,13 @@ namespace VALSALOR.Tools.ProcessMonitoring
 			if (ContainsWildcards(System.IO.Path.GetFileName(FileSearchMask_DPNE)))
 			{
 				// Wildcard names are matched with Visual Basic Like semantics, case-sensitively
-				// because of CompareMethod.Binary.
-				fileFound = LikeOperator.LikeString(e.Name, System.IO.Path.GetFileName(FileSearchMask_DPNE), CompareMethod.Binary);
+				// because of CompareMethod.Binary. Only the file name is matched, also for a file
+				// created in a subfolder.
+				fileFound = LikeOperator.LikeString(System.IO.Path.GetFileName(e.Name), System.IO.Path.GetFileName(FileSearchMask_DPNE), CompareMethod.Binary);
 			}
 			else
 			{
-				fileFound = Operators.CompareString(e.Name, System.IO.Path.GetFileName(FileSearchMask_DPNE), false) == 0;
+				fileFound = Operators.CompareString(System.IO.Path.GetFileName(e.Name), System.IO.Path.GetFileName(FileSearchMask_DPNE), false) == 0;
 			}
 
 			if (fileFound)
@@ -241,8 +246,8 @@ namespace VALSALOR.Tools.ProcessMonitoring
 				FileWaitWatcher = null;
 
 				// Restarting with tailFromBeginning true reports everything already written to the
-				// newly created file; the default timer interval of 5000 ms is used here.
-				StartMonitoring(tailFromBeginning: true);
+				// newly created file, with the caller's timer interval.
+				StartMonitoring(tailFromBeginning: true, tailForceMilliseconds: TailForceTime_ms);
 			}
 		}
 		public void StopMonitoring()
@@ -321,8 +326,9 @@ namespace VALSALOR.Tools.ProcessMonitoring
 					}
 				}
 			}
-			catch (Exception)
+			catch (Exception ex)
 			{
+				log.Warn(ex, "Cannot search for files matching {0}: {1}", File_DPNE_p, ex.Message);
 			}
 			// if ex(6).log doesn't exist... take ex.log
 			return File_DPNE_p;
@@ -330,7 +336,7 @@ namespace VALSALOR.Tools.ProcessMonitoring
 
 		public static bool WildcardFileExists(string path)
 		{
-			return !string.IsNullOrEmpty(GetFirstMatchingFile(path));
+			return System.IO.File.Exists(GetFirstMatchingFile(path));
 		}
 
 		private readonly object tailFileChangesLock = new object();
@@ -347,24 +353,33 @@ namespace VALSALOR.Tools.ProcessMonitoring
 			{
 				using (System.IO.FileStream fs = System.IO.File.Open(FileSearchMask_DPNE, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite))
 				{
+					// A file shorter than what was already read has been rolled over and is read
+					// again from its start.
+					if (fs.Length < LastReadPosition)
+					{
+						LastReadPosition = 0;
+						TailDecoder = null;
+					}
 					if (fs.Length > LastReadPosition)
 					{
 						// DetectFileEncoding reads the first four bytes and moves the stream
 						// position; the Seek that follows restores the read offset, so it has to
 						// stay after this call.
 						var Encoding = DetectFileEncoding(fs);
+						if (TailDecoder == null)
+							TailDecoder = Encoding.GetDecoder();
 						int bytesRead;
 						// read max 10k bytes at a time.
 						var buffer = new byte[10 * 1024];
-						// Decoding starts at LastReadPosition, not at the file start, so a
-						// multi-byte character split across two reads or chunks can decode
-						// wrongly.
+						var chars = new char[Encoding.GetMaxCharCount(buffer.Length)];
+						// The decoder keeps a multi-byte character split across two reads or
+						// chunks until its last bytes are read.
 						fs.Seek(LastReadPosition, System.IO.SeekOrigin.Begin);
 						do
 						{
 							bytesRead = fs.Read(buffer, 0, 10 * 1024);
 							LastReadPosition += bytesRead;
-							sb.Append(Encoding.GetString(buffer, 0, bytesRead));
+							sb.Append(chars, 0, TailDecoder.GetChars(buffer, 0, bytesRead, chars, 0));
 						}
 						while (bytesRead == 10 * 1024);
 					}
@@ -424,6 +439,11 @@ namespace VALSALOR.Tools.ProcessMonitoring
 			{
 				return System.Text.Encoding.UTF8;
 			}
+			else if (buffer[0] == 0xff && buffer[1] == 0xfe && buffer[2] == 0 && buffer[3] == 0)
+			{
+				// little endian UTF-32
+				return System.Text.Encoding.UTF32;
+			}
 			else if (buffer[0] == 0xff && buffer[1] == 0xfe)
 			{
 				// little endian 
@@ -441,7 +461,7 @@ namespace VALSALOR.Tools.ProcessMonitoring
 			}
 			else
 			{
-				return System.Text.Encoding.ASCII;
+				return System.Text.Encoding.UTF8;
 			}
 		}
 
