@@ -27,7 +27,7 @@ Namespace VALSALOR.Tools.ProcessMonitoring
 
             Dim result As New ProcessMonitoringResults()
             ' The results file is written with Incomplete before the search, so an interrupted run
-            ' leaves a record. If no process is found, the file stays at Incomplete.
+            ' leaves a record. The final result replaces it at the end.
             If Not String.IsNullOrEmpty(SaveResultsToFile_DPNE_p) Then
                 result.StartTime = System.DateTime.Now
                 result.EndType = ProcessEndType.Incomplete
@@ -73,6 +73,7 @@ Namespace VALSALOR.Tools.ProcessMonitoring
                 }
             End If
 
+            If Not String.IsNullOrEmpty(SaveResultsToFile_DPNE_p) Then result.ToFile(SaveResultsToFile_DPNE_p)
             Return result
 
         End Function
@@ -135,7 +136,11 @@ Namespace VALSALOR.Tools.ProcessMonitoring
                                     If childProcess IsNot processToMonitor Then
                                         If Not childProcessSysInfo.ContainsKey(childProcess.Id) Then
                                             'new child process found
-                                            childProcessSysInfo.Add(childProcess.Id, childProcess.StartTime)
+                                            ' A child whose start time cannot be read is skipped, not the rest.
+                                            Try
+                                                childProcessSysInfo.Add(childProcess.Id, childProcess.StartTime)
+                                            Catch ex As Exception
+                                            End Try
                                         End If
                                     End If
                                 Next
@@ -192,13 +197,16 @@ Namespace VALSALOR.Tools.ProcessMonitoring
                     If Not processToMonitor.HasExited Then
                         Console.WriteLine("java process has not exited, wait 15 minutes for exit")
                         ' This changes runtimeLimit on the settings passed in, so the abort
-                        ' monitor built for the second pass gets the 15-minute limit.
+                        ' monitor built for the second pass gets the 15-minute limit; the
+                        ' caller's limit is set back after it.
+                        Dim runtimeLimit As TimeSpan = monitoringSettings.TerminationTriggerRules.runtimeLimit
                         monitoringSettings.TerminationTriggerRules.runtimeLimit = New TimeSpan(0, 15, 0)
                         ' The second pass runs with cmmStopMethodSkip_p True, so the process-name
                         ' kill and the stop bat file steps are not repeated. Its result replaces
                         ' the end type, exit code, end time and reason, and its kill text is
                         ' appended.
                         Dim res = MonitorProcess(processToMonitor, monitoringSettings, fileMonitor_p, True)
+                        monitoringSettings.TerminationTriggerRules.runtimeLimit = runtimeLimit
                         result.EndType = res.EndType
                         result.ExitCode = res.ExitCode
                         result.EndTime = res.EndTime
@@ -237,9 +245,10 @@ Namespace VALSALOR.Tools.ProcessMonitoring
                     End Try
                     Try
                         ' GetProcessById throws if no process with this Id runs any more, and that
-                        ' is ignored.
+                        ' is ignored. A process that took over the Id has another start time and
+                        ' is left alone.
                         Dim killProcessByID = Process.GetProcessById(processToMonitor.Id)
-                        If Not (killProcessByID Is Nothing) Then
+                        If Not (killProcessByID Is Nothing) AndAlso killProcessByID.StartTime = result.StartTime Then
                             result.KillProcessResult = ProcessExtensions.KillProcess(killProcessByID)
                         End If
                     Catch ex As Exception
@@ -315,11 +324,10 @@ Namespace VALSALOR.Tools.ProcessMonitoring
                     Dim tcServerProcess = Process.GetProcessById(tcServerProcessID)
                     result = ProcessExtensions.KillProcess(tcServerProcess)
                 Catch ex As Exception
-
+                    result = $"tcserver.exe process [{tcServerProcessID}] not killed: {ex.Message}"
                 End Try
             Else
-                ' This message also covers a Handle that does not parse as an integer. A failed
-                ' kill of a found process returns an empty string.
+                ' This message also covers a Handle that does not parse as an integer.
                 result = $"tcserver.exe process not found with command line argument [*{TCServerID_p}*] (tcServerProcessIDStr[{tcServerProcessIDStr}])"
             End If
             Return result

@@ -124,7 +124,7 @@ Namespace VALSALOR.Tools.ProcessMonitoring.Tests
                 Assert.Null(result.TerminateReason)
                 Assert.True(result.EndTime >= result.StartTime.AddSeconds(4))
                 Assert.StartsWith("ERR: CMM Stop bat file NOT found", result.CMMProcessResult)
-                Assert.Equal(TimeSpan.FromMinutes(15), settings.TerminationTriggerRules.runtimeLimit)
+                Assert.Equal(TimeSpan.FromSeconds(1), settings.TerminationTriggerRules.runtimeLimit)
             End Using
         End Sub
 

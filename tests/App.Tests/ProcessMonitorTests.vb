@@ -53,7 +53,7 @@ Namespace VALSALOR.Tools.ProcessMonitoring.Tests
         End Sub
 
         <Fact>
-        Public Sub UnknownNameWithoutWaitIsNotFoundAndFileStaysIncomplete()
+        Public Sub UnknownNameWithoutWaitIsNotFoundAndTheFileSaysSo()
             Dim settings As New MonitoringSettings
             settings.ProcessSpecification.ProcessName = "pmnosuchname"
             settings.ProcessSpecification.parentProcessId = -1
@@ -64,7 +64,7 @@ Namespace VALSALOR.Tools.ProcessMonitoring.Tests
 
             Assert.Equal(ProcessEndType.ProcessNotFound, result.EndType)
             Assert.True(watch.Elapsed < TimeSpan.FromSeconds(5))
-            Assert.Contains("<EndType>Incomplete</EndType>", IO.File.ReadAllText(resultsFile))
+            Assert.Contains("<EndType>ProcessNotFound</EndType>", IO.File.ReadAllText(resultsFile))
         End Sub
 
         <Fact>
@@ -80,7 +80,7 @@ Namespace VALSALOR.Tools.ProcessMonitoring.Tests
                 Assert.Equal(startTime, result.StartTime)
                 Assert.True(result.EndTime >= result.StartTime.AddSeconds(1))
                 Assert.Equal($"ProcessName:sleep, Id:{sleeper.Id}", result.ProcessInfo)
-                Assert.Contains("<EndType>StartBuildingDxf</EndType>", IO.File.ReadAllText(resultsFile))
+                Assert.Contains("<EndType>ProcessOK</EndType>", IO.File.ReadAllText(resultsFile))
             End Using
         End Sub
 
