@@ -140,13 +140,19 @@ Public Class ProcessExtensions
 
     ''' <summary>
     ''' Scans every running process and reads each one's parent. A process whose parent can't be
-    ''' read is never counted as a child.
+    ''' read is never counted as a child, nor is one that started before the parent: its own
+    ''' parent has ended and the parent's id was reused.
     ''' </summary>
     Public Shared Function GetChildProcesses(parentProcess As Process) As IList(Of Process)
         Dim childProcesses As New List(Of Process)
         For Each otherProcess In Process.GetProcesses()
             Dim parent As Process = GetParentProcess(otherProcess)
-            If parent IsNot Nothing AndAlso parent.Id = parentProcess.Id Then childProcesses.Add(otherProcess)
+            If parent IsNot Nothing AndAlso parent.Id = parentProcess.Id AndAlso otherProcess.StartTime >= parentProcess.StartTime Then
+                childProcesses.Add(otherProcess)
+            Else
+                otherProcess.Dispose()
+            End If
+            If parent IsNot Nothing Then parent.Dispose()
         Next
         Return childProcesses
     End Function
@@ -186,8 +192,12 @@ Public Class ProcessExtensions
         If process_p IsNot Nothing Then
             Dim isKilled As Boolean = False
             ' Read while the process runs: a process object that has not read its name before the
-            ' process exits can no longer give it.
-            Dim processName As String = process_p.ProcessName
+            ' process exits can no longer give it, and the line then goes without it.
+            Dim processName As String = String.Empty
+            Try
+                processName = process_p.ProcessName
+            Catch ex As InvalidOperationException
+            End Try
 
             'try 1) with o.s. process.kill()
             Try
@@ -213,6 +223,7 @@ Public Class ProcessExtensions
                     p.Start()
                     ' 3600 is milliseconds, so each helper command gets at most 3.6 s.
                     p.WaitForExit(3600)
+                    p.Dispose()
                     If process_p Is Nothing OrElse process_p.HasExited Then
                         sInfo = String.Format("{0} Process [{1}][{2}] killed [via tskill]: OK", Date.Now.ToString("dd.MM.yyyy HH:mm:ss"), process_p.Id, processName)
                         isKilled = True
@@ -232,6 +243,7 @@ Public Class ProcessExtensions
                     p.StartInfo = info
                     p.Start()
                     p.WaitForExit(3600)
+                    p.Dispose()
                     If process_p Is Nothing OrElse process_p.HasExited Then
                         sInfo = String.Format("{0} Process [{1}][{2}] killed [via taskkill]: OK", Date.Now.ToString("dd.MM.yyyy HH:mm:ss"), process_p.Id, processName)
                         isKilled = True
@@ -261,8 +273,7 @@ Public Class ProcessExtensions
             ' Child ids are collected before the root is killed. Once the root is gone, its
             ' children can no longer be found through their parent.
             Dim childProcessIDs As Dictionary(Of Integer, Date) = New Dictionary(Of Integer, Date)
-            ' If the walk throws, for example when StartTime is denied, the ids gathered so far
-            ' are kept and the root is still killed.
+            ' If the walk throws, the ids gathered so far are kept and the root is still killed.
             Try
                 Dim childs As IList(Of Process) = GetProcessTree(rootProcess)
                 For Each p In childs
@@ -270,7 +281,11 @@ Public Class ProcessExtensions
                     ' reference.
                     If p IsNot rootProcess Then
                         If Not childProcessIDs.ContainsKey(p.Id) Then
-                            childProcessIDs.Add(p.Id, p.StartTime)
+                            ' A child whose start time cannot be read is skipped, not the rest.
+                            Try
+                                childProcessIDs.Add(p.Id, p.StartTime)
+                            Catch ex As Exception
+                            End Try
                         End If
                     End If
                 Next
@@ -301,6 +316,7 @@ Public Class ProcessExtensions
 
                 If p IsNot Nothing Then
                     sb.AppendLine(KillProcess(p))
+                    p.Dispose()
                 End If
             Catch
             End Try

@@ -45,6 +45,7 @@ Public Class ProcessLocator
                         Exit Do
                     End If
                 End If
+                onProcess.Dispose()
             Next
             ' Stopping is checked only after a full scan of all processes.
             If fileMonitor_p IsNot Nothing AndAlso fileMonitor_p.StopProcessMonitoring Then

@@ -14,6 +14,16 @@ Namespace VALSALOR.Tools.ProcessMonitoring.Tests
         End Sub
 
         <Fact>
+        Public Sub KillProcessOfAProcessThatEndedBeforeGivesALineWithoutName()
+            Using ended As Process = Process.Start("sleep", "0.3")
+                Dim byId As Process = Process.GetProcessById(ended.Id)
+                ended.WaitForExit()
+
+                Assert.EndsWith($" Process [{ended.Id}][] killed [via Process.Kill()]: OK", ProcessExtensions.KillProcess(byId))
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub KillChildProcessesIfStillRunningWaitsThenEndsTheRunningOnes()
             Using running As Process = Process.Start("sleep", "30"), ended As Process = Process.Start("sleep", "0")
                 ended.WaitForExit()
