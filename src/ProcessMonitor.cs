@@ -41,8 +41,8 @@ namespace VALSALOR.Tools.ProcessMonitoring
             ProcessMonitoringResults processEndType = new ProcessMonitoringResults();
 
             // The results file is written first as waiting, then as running, so an external reader
-            // can follow progress before monitoring ends. The final results are not written to the
-            // file by this method.
+            // can follow progress before monitoring ends. The final results replace them at the
+            // end.
             if (!string.IsNullOrEmpty(SaveResultsToFile_DPNE_p))
 
             {
@@ -99,7 +99,8 @@ namespace VALSALOR.Tools.ProcessMonitoring
                 processEndType.EndType = ProcessEndType.NONE;
             }
 
-
+            if (!string.IsNullOrEmpty(SaveResultsToFile_DPNE_p))
+                processEndType.ToFile(SaveResultsToFile_DPNE_p);
             return processEndType;
         }
 
@@ -154,7 +155,14 @@ namespace VALSALOR.Tools.ProcessMonitoring
                                     // never overwrite an entry.
                                     if (!ChildProcessesStartTime_dict.ContainsKey(childProcess.Id))
                                     {
-                                        ChildProcessesStartTime_dict.Add(childProcess.Id, childProcess.StartTime);
+                                        // A child whose start time cannot be read is skipped, not the rest.
+                                        try
+                                        {
+                                            ChildProcessesStartTime_dict.Add(childProcess.Id, childProcess.StartTime);
+                                        }
+                                        catch (Exception)
+                                        {
+                                        }
                                     }
                                 }
                             }
@@ -250,9 +258,9 @@ namespace VALSALOR.Tools.ProcessMonitoring
                     if (!processToMonitor.HasExited)
                     {
                         Console.WriteLine("java process has not exited, wait 15 minutes for exit");
-                        // This overwrites the caller's settings object, so the 15 minute limit
-                        // stays in place after Run returns and applies to later runs that reuse
-                        // the same settings.
+                        // This overwrites the caller's settings object for the second pass; the
+                        // caller's limit is set back after it.
+                        TimeSpan runtimeLimit = monitoringSettings.TerminationTriggerRules.runtimeLimit;
                         monitoringSettings.TerminationTriggerRules.runtimeLimit = new TimeSpan(0, 15, 0);
                         // Runs a second monitoring pass with a 15 minute runtime limit so the
                         // process gets time to exit after the stop file's processes are ended.
@@ -260,6 +268,7 @@ namespace VALSALOR.Tools.ProcessMonitoring
                         // SolidWorks processes again or re-running the stop method, so the
                         // recursion is only one level deep.
                         ProcessMonitoringResults processMonitoringResultsCMMStopMethod = MonitorProcess(processToMonitor, monitoringSettings, ref fileMonitor_p, cmmStopMethodSkip_p: true);
+                        monitoringSettings.TerminationTriggerRules.runtimeLimit = runtimeLimit;
 
                         processMonitoringResults.EndType = processMonitoringResultsCMMStopMethod.EndType;
                         processMonitoringResults.ExitCode = processMonitoringResultsCMMStopMethod.ExitCode;
@@ -315,11 +324,12 @@ namespace VALSALOR.Tools.ProcessMonitoring
 
                     // Ending the process by PID even after HasExited also covers the case where
                     // the PID still resolves. When the process is gone, GetProcessById throws and
-                    // nothing is recorded.
+                    // nothing is recorded. A process that took over the PID has another start
+                    // time and is left alone.
                     try
                     {
                         Process monitoredProcess = Process.GetProcessById(processToMonitor.Id);
-                        if (monitoredProcess != null)
+                        if (monitoredProcess != null && monitoredProcess.StartTime == processMonitoringResults.StartTime)
                         {
                             processMonitoringResults.KillProcessResult = ProcessExtensions.KillProcess(ref monitoredProcess);
                         }
@@ -451,12 +461,13 @@ namespace VALSALOR.Tools.ProcessMonitoring
                 }
                 catch (Exception ex)
                 {
+                    resultStr = string.Format("tcserver.exe process [{0}] not killed: {1}", tcServerProcessID, ex.Message);
                 }
             }
             else
             {
-                // An empty result string means the process was found. This message is returned
-                // only when no matching process was found or the PID text did not parse.
+                // This message is returned only when no matching process was found or the PID
+                // text did not parse.
                 resultStr = string.Format("tcserver.exe process not found with command line argument [*{0}*] (tcServerProcessIDStr[{1}])", TCServerID_p, tcServerProcessIDStr);
             }
 
@@ -472,11 +483,10 @@ namespace VALSALOR.Tools.ProcessMonitoring
             string escapedProcessName = (processName_p ?? "").Replace("\\", "\\\\").Replace("'", "\\'");
             string query = string.Format("SELECT * FROM Win32_Process WHERE Name='{0}'", escapedProcessName);
 
-            ManagementObjectCollection mos;
-            ManagementObjectSearcher mosGet = new ManagementObjectSearcher(query);
-
-            mos = mosGet.Get();
+            using (ManagementObjectSearcher mosGet = new ManagementObjectSearcher(query))
+            using (ManagementObjectCollection mos = mosGet.Get())
             foreach (ManagementObject mo in mos)
+            using (mo)
             {
                 try
                 {
