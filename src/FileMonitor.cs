@@ -371,7 +371,8 @@ namespace VALSALOR.Tools.ProcessMonitoring
 						int bytesRead;
 						// read max 10k bytes at a time.
 						var buffer = new byte[10 * 1024];
-						var chars = new char[Encoding.GetMaxCharCount(buffer.Length)];
+						// Room also for the up to 4 bytes the decoder may keep from the read before.
+						var chars = new char[Encoding.GetMaxCharCount(buffer.Length + 4)];
 						// The decoder keeps a multi-byte character split across two reads or
 						// chunks until its last bytes are read.
 						fs.Seek(LastReadPosition, System.IO.SeekOrigin.Begin);

@@ -333,7 +333,8 @@ Public Class FileMonitor : Implements IFileMonitor
                     Dim bytesRead As Integer
                     ' Read a maximum of 10K of bytes
                     Dim bytes(10240 - 1) As Byte
-                    Dim chars(enc.GetMaxCharCount(bytes.Length) - 1) As Char
+                    ' Room also for the up to 4 bytes the decoder may keep from the read before.
+                    Dim chars(enc.GetMaxCharCount(bytes.Length + 4) - 1) As Char
                     ' Read from last read position
                     fs.Seek(LastReadPosition, SeekOrigin.Begin)
                     ' Reads 10 KB chunks until a short read. For example, 25,000 new bytes are
