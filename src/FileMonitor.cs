@@ -103,8 +103,6 @@ namespace VALSALOR.Tools.ProcessMonitoring
 			fileFound = false;
 			StopProcessMonitoring = false;
 			TCServerID = "";
-			UseCMMStopMethod = false;
-			KillTCServerProcessOnEnd = false;
 
 			FileSearchMask_DPNE = FileSearchMask_DPNE_p;
 			UseCMMStopMethod = UseCMMStopMethod_p;
@@ -119,8 +117,7 @@ namespace VALSALOR.Tools.ProcessMonitoring
 			// watched.
 			if (string.IsNullOrEmpty(FileSearchMask_DPNE))
 			{
-				var e = new FileMonitoringEventArgs(FileSearchMask_DPNE, "Cannot monitor file, FilePath property is null or empty.");
-				FileMonitoringEvent?.Invoke(this, e);
+				FileMonitoringEvent?.Invoke(this, new FileMonitoringEventArgs(FileSearchMask_DPNE, "Cannot monitor file, FilePath property is null or empty."));
 			}
 			else
 			{
@@ -161,8 +158,7 @@ namespace VALSALOR.Tools.ProcessMonitoring
 						ForceTailTimer.Start();
 					}
 
-					var e = new FileMonitoringEventArgs(FileSearchMask_DPNE, FileMonitoringEventKind.AddedHandler);
-					FileMonitoringEvent?.Invoke(this, e);
+					FileMonitoringEvent?.Invoke(this, new FileMonitoringEventArgs(FileSearchMask_DPNE, FileMonitoringEventKind.AddedHandler));
 				}
 			}
 
@@ -184,24 +180,21 @@ namespace VALSALOR.Tools.ProcessMonitoring
 
 			// -1 means wait indefinitely; only then is no timeout task started.
 			if (FileWaitSearchTime_sec != -1) { 
-				var e1 = new FileMonitoringEventArgs(FileSearchMask_DPNE, FileWaitSearchTime_sec);
-				FileMonitoringEvent?.Invoke(this, e1);
+				FileMonitoringEvent?.Invoke(this, new FileMonitoringEventArgs(FileSearchMask_DPNE, FileWaitSearchTime_sec));
 				// This polling task ends either when FileCreatedHandler sets fileFound or after
 				// FileWaitSearchTime_sec seconds; it checks every 100 ms, so the timeout can
 				// overrun by up to that much.
 				Task.Run(() => {
-					DateTime logg_waiting_dependency_till_time;
-					logg_waiting_dependency_till_time = DateTime.Now.AddSeconds(FileWaitSearchTime_sec);
+					DateTime stopWaitingTime = DateTime.Now.AddSeconds(FileWaitSearchTime_sec);
 					do
 					{
 						if (fileFound)
 							break;
-						if (DateTime.Compare(DateTime.Now, logg_waiting_dependency_till_time) > 0)
+						if (DateTime.Compare(DateTime.Now, stopWaitingTime) > 0)
 						{
-							var e = new FileMonitoringEventArgs(
+							FileMonitoringEvent?.Invoke(this, new FileMonitoringEventArgs(
 								FileSearchMask_DPNE,
-								"File was not found within " + FileWaitSearchTime_sec.ToString() + " seconds!");
-							FileMonitoringEvent?.Invoke(this, e);
+								"File was not found within " + FileWaitSearchTime_sec.ToString() + " seconds!"));
 
 							StopMonitoring();
 
@@ -215,8 +208,7 @@ namespace VALSALOR.Tools.ProcessMonitoring
 					while (true);
 				});
 			} else {
-				var e = new FileMonitoringEventArgs(FileSearchMask_DPNE, FileMonitoringEventKind.WaitingForFile);
-				FileMonitoringEvent?.Invoke(this, e);
+				FileMonitoringEvent?.Invoke(this, new FileMonitoringEventArgs(FileSearchMask_DPNE, FileMonitoringEventKind.WaitingForFile));
 			}
 		}
 
@@ -259,8 +251,7 @@ namespace VALSALOR.Tools.ProcessMonitoring
 				FileWaitWatcher.EnableRaisingEvents = false;
 				FileWaitWatcher.Created -= FileCreatedHandler;
 				FileWaitWatcher.Dispose();
-				var e = new FileMonitoringEventArgs(FileSearchMask_DPNE, FileMonitoringEventKind.RemovedFileWaitWatcher);
-				FileMonitoringEvent?.Invoke(this, e);
+				FileMonitoringEvent?.Invoke(this, new FileMonitoringEventArgs(FileSearchMask_DPNE, FileMonitoringEventKind.RemovedFileWaitWatcher));
 			}
 
 			if (FileWatcher != null)
@@ -271,8 +262,7 @@ namespace VALSALOR.Tools.ProcessMonitoring
 				FileWatcher.Renamed -= FileRenamedHandler;
 				FileWatcher.Error -= FileErrorHandler;
 				FileWatcher.Dispose();
-				var e = new FileMonitoringEventArgs(FileSearchMask_DPNE, FileMonitoringEventKind.RemovedFileWatcher);
-				FileMonitoringEvent?.Invoke(this, e);
+				FileMonitoringEvent?.Invoke(this, new FileMonitoringEventArgs(FileSearchMask_DPNE, FileMonitoringEventKind.RemovedFileWatcher));
 			}
 
 			if (ForceTailTimer != null)
@@ -285,8 +275,7 @@ namespace VALSALOR.Tools.ProcessMonitoring
 
 		public static bool ContainsWildcards(string path)
 		{
-			var wildcardexist = path.Contains(@"*") | path.Contains(@"?");
-			return wildcardexist;
+			return path.Contains(@"*") | path.Contains(@"?");
 		}
 
 		/// <summary>
@@ -365,24 +354,24 @@ namespace VALSALOR.Tools.ProcessMonitoring
 						// DetectFileEncoding reads the first four bytes and moves the stream
 						// position; the Seek that follows restores the read offset, so it has to
 						// stay after this call.
-						var Encoding = DetectFileEncoding(fs);
+						var encoding = DetectFileEncoding(fs);
 						if (TailDecoder == null)
-							TailDecoder = Encoding.GetDecoder();
+							TailDecoder = encoding.GetDecoder();
 						int bytesRead;
 						// read max 10k bytes at a time.
 						var buffer = new byte[10 * 1024];
 						// Room also for the up to 4 bytes the decoder may keep from the read before.
-						var chars = new char[Encoding.GetMaxCharCount(buffer.Length + 4)];
+						var chars = new char[encoding.GetMaxCharCount(buffer.Length + 4)];
 						// The decoder keeps a multi-byte character split across two reads or
 						// chunks until its last bytes are read.
 						fs.Seek(LastReadPosition, System.IO.SeekOrigin.Begin);
 						do
 						{
-							bytesRead = fs.Read(buffer, 0, 10 * 1024);
+							bytesRead = fs.Read(buffer, 0, buffer.Length);
 							LastReadPosition += bytesRead;
 							sb.Append(chars, 0, TailDecoder.GetChars(buffer, 0, bytesRead, chars, 0));
 						}
-						while (bytesRead == 10 * 1024);
+						while (bytesRead == buffer.Length);
 					}
 				}
 
@@ -408,24 +397,18 @@ namespace VALSALOR.Tools.ProcessMonitoring
 							}
 						}
 					}
-					if(FileMonitoringEvent != null)
-					{
-						var e1 = new FileMonitoringEventArgs(FileSearchMask_DPNE, FileContent);
-						FileMonitoringEvent(this, e1);
-					}
+					FileMonitoringEvent?.Invoke(this, new FileMonitoringEventArgs(FileSearchMask_DPNE, FileContent));
 
 
 				}
 			}
 			catch (System.IO.IOException ex)
 			{
-				var e = new FileMonitoringEventArgs(FileSearchMask_DPNE, "An IO Exception occoured: " + ex.Message);
-				FileMonitoringEvent?.Invoke(this, e);
+				FileMonitoringEvent?.Invoke(this, new FileMonitoringEventArgs(FileSearchMask_DPNE, "An IO Exception occoured: " + ex.Message));
 			}
 			catch (Exception ex)
 			{
-				var e = new FileMonitoringEventArgs(FileSearchMask_DPNE, "An error occoured: " + ex.Message);
-				FileMonitoringEvent?.Invoke(this, e);
+				FileMonitoringEvent?.Invoke(this, new FileMonitoringEventArgs(FileSearchMask_DPNE, "An error occoured: " + ex.Message));
 			}
 		}
 		private System.Text.Encoding DetectFileEncoding(System.IO.FileStream fs)
@@ -493,11 +476,7 @@ namespace VALSALOR.Tools.ProcessMonitoring
 
 		private void FileDeletedHandler(object sender, System.IO.FileSystemEventArgs e)
 		{
-			if (FileMonitoringEvent != null)
-			{
-				var e1 = new FileMonitoringEventArgs(FileSearchMask_DPNE, "The file was deleted.");
-				FileMonitoringEvent(this, e1);
-			}
+			FileMonitoringEvent?.Invoke(this, new FileMonitoringEventArgs(FileSearchMask_DPNE, "The file was deleted."));
 
 			StopMonitoring();
 
@@ -510,11 +489,7 @@ namespace VALSALOR.Tools.ProcessMonitoring
 
 		private void FileRenamedHandler(object sender, System.IO.RenamedEventArgs e)
 		{
-			if (FileMonitoringEvent != null)
-			{
-				var e1 = new FileMonitoringEventArgs(FileSearchMask_DPNE, "The file was renamed.");
-				FileMonitoringEvent(this, e1);
-			}
+			FileMonitoringEvent?.Invoke(this, new FileMonitoringEventArgs(FileSearchMask_DPNE, "The file was renamed."));
 
 			StopMonitoring();
 		}
@@ -539,11 +514,7 @@ namespace VALSALOR.Tools.ProcessMonitoring
 				{
 					exceptionMessage = "No exception object available.";
 				}
-				if (FileMonitoringEvent != null)
-				{
-					var e2 = new FileMonitoringEventArgs(FileSearchMask_DPNE, "An error occoured: " + exceptionMessage);
-					FileMonitoringEvent(this, e2);
-				}
+				FileMonitoringEvent?.Invoke(this, new FileMonitoringEventArgs(FileSearchMask_DPNE, "An error occoured: " + exceptionMessage));
 
 				// Any other watcher error ends monitoring completely.
 				StopMonitoring();
