@@ -38,7 +38,7 @@ namespace VALSALOR.Tools.ProcessMonitoring
 
         public ProcessMonitoringResults Run(MonitoringSettings monitoringSettings, ref IFileMonitor fileMonitor_p, string SaveResultsToFile_DPNE_p = "")
         {
-            ProcessMonitoringResults processEndType = new ProcessMonitoringResults();
+            ProcessMonitoringResults processMonitoringResults = new ProcessMonitoringResults();
 
             // The results file is written first as waiting, then as running, so an external reader
             // can follow progress before monitoring ends. The final results replace them at the
@@ -46,9 +46,9 @@ namespace VALSALOR.Tools.ProcessMonitoring
             if (!string.IsNullOrEmpty(SaveResultsToFile_DPNE_p))
 
             {
-                processEndType.StartTime = DateTime.Now;
-                processEndType.EndType = ProcessEndType.WAITING_FOR_PROCESS_ID;
-                processEndType.ToFile(SaveResultsToFile_DPNE_p);
+                processMonitoringResults.StartTime = DateTime.Now;
+                processMonitoringResults.EndType = ProcessEndType.WAITING_FOR_PROCESS_ID;
+                processMonitoringResults.ToFile(SaveResultsToFile_DPNE_p);
             }
 
             IProcessSpecification processSpecification = new ProcessSpecificationFactory()
@@ -81,27 +81,27 @@ namespace VALSALOR.Tools.ProcessMonitoring
             {
                 if (!string.IsNullOrEmpty(SaveResultsToFile_DPNE_p))
                 {
-                    processEndType.StartTime = foundProcess.StartTime;
-                    processEndType.ProcessInfo = string.Format("ProcessName:{0}, Id:{1}", foundProcess.ProcessName, foundProcess.Id.ToString());
-                    processEndType.EndType = ProcessEndType.PROCESS_RUNNING;
-                    processEndType.ToFile(SaveResultsToFile_DPNE_p);
+                    processMonitoringResults.StartTime = foundProcess.StartTime;
+                    processMonitoringResults.ProcessInfo = string.Format("ProcessName:{0}, Id:{1}", foundProcess.ProcessName, foundProcess.Id.ToString());
+                    processMonitoringResults.EndType = ProcessEndType.PROCESS_RUNNING;
+                    processMonitoringResults.ToFile(SaveResultsToFile_DPNE_p);
                 }
 
                 MonitoredProcessInfo_lp = foundProcess;
 
                 // 2.b) Yes -> monitor
-                processEndType = MonitorProcess(foundProcess, monitoringSettings, ref fileMonitor_p);
+                processMonitoringResults = MonitorProcess(foundProcess, monitoringSettings, ref fileMonitor_p);
             }
             else
             {
                 // When no process is found, the end type is NONE and StartTime is not set.
-                processEndType = new ProcessMonitoringResults();
-                processEndType.EndType = ProcessEndType.NONE;
+                processMonitoringResults = new ProcessMonitoringResults();
+                processMonitoringResults.EndType = ProcessEndType.NONE;
             }
 
             if (!string.IsNullOrEmpty(SaveResultsToFile_DPNE_p))
-                processEndType.ToFile(SaveResultsToFile_DPNE_p);
-            return processEndType;
+                processMonitoringResults.ToFile(SaveResultsToFile_DPNE_p);
+            return processMonitoringResults;
         }
 
         private ProcessMonitoringResults MonitorProcess(Process processToMonitor,
@@ -476,8 +476,6 @@ namespace VALSALOR.Tools.ProcessMonitoring
 
         private string GetProcessIdByNameAndCommandLine(string processName_p, string processCommandLineSearchKey_p)
         {
-            string resultStr;
-
             // Backslashes and single quotes are escaped so the name can sit inside the quoted WQL
             // string.
             string escapedProcessName = (processName_p ?? "").Replace("\\", "\\\\").Replace("'", "\\'");
@@ -497,8 +495,7 @@ namespace VALSALOR.Tools.ProcessMonitoring
                     if (commandLine != null && LikeOperator.LikeString(commandLine.ToString().ToUpper(), processCommandLineSearchKey_p.ToUpper(), CompareMethod.Binary))
                     {
                         // Win32_Process.Handle holds the process ID as a string.
-                        resultStr = mo["Handle"].ToString();
-                        return resultStr;
+                        return mo["Handle"].ToString();
                     }
                 }
                 catch (Exception ex)
@@ -506,9 +503,7 @@ namespace VALSALOR.Tools.ProcessMonitoring
                     // do nothing
                 }
             }
-            resultStr = "";
-
-            return resultStr;
+            return "";
         }
 
         private string CheckCMMProcesses(string CMMStopBatFile_p)
@@ -540,11 +535,7 @@ namespace VALSALOR.Tools.ProcessMonitoring
                     var lines = File.ReadAllLines(CMMStopBatFile_p);
                     for (int i = 0; i < lines.Length; i++)
                     {
-                        string stringFromFile = lines[i];
-
-                        stringToCapture = stringFromFile;
-                        stringToCapture = stringToCapture.Trim();
-                        stringToCapture = stringToCapture.ToUpper();
+                        stringToCapture = lines[i].Trim().ToUpper();
 
                         // Only lines that start with TASKKILL are parsed. A CMM line must end with
                         // " CMM", while service lines only need to contain the name. When several
