@@ -253,9 +253,9 @@ namespace VALSALOR.Tools.ProcessMonitoring.AbortConditionMonitoring
             {
                 // The barriers keep the flag read fresh on every pass of the wait loop, so the
                 // stop request from the other thread is seen.
-                bool var = stopMonitoringRequested_lp;
+                bool stopMonitoringRequestedLp = stopMonitoringRequested_lp;
                 Thread.MemoryBarrier();
-                return var;
+                return stopMonitoringRequestedLp;
             }
             set
             {
@@ -270,9 +270,9 @@ namespace VALSALOR.Tools.ProcessMonitoring.AbortConditionMonitoring
             get
             {
                 isRunningLock.AcquireReaderLock(10);
-                bool var = isRunning_lp;
+                bool isRunningLp = isRunning_lp;
                 isRunningLock.ReleaseReaderLock();
-                return var;
+                return isRunningLp;
             }
         }
 

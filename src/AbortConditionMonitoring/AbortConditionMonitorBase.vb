@@ -212,9 +212,9 @@ Public MustInherit Class AbortConditionMonitorBase : Implements IAbortConditionM
         Get
             ' The barriers keep the flag read fresh on every pass of the wait loop, so the
             ' stop request from the other thread is seen.
-            Dim var As Boolean = stopMonitoringRequested_lp
+            Dim stopMonitoringRequestedLp As Boolean = stopMonitoringRequested_lp
             Threading.Thread.MemoryBarrier()
-            Return var
+            Return stopMonitoringRequestedLp
         End Get
         Set(value As Boolean)
             Threading.Thread.MemoryBarrier()
@@ -225,9 +225,9 @@ Public MustInherit Class AbortConditionMonitorBase : Implements IAbortConditionM
     Public ReadOnly Property IsRunning As Boolean Implements IAbortConditionMonitor.IsRunning
         Get
             isRunningLock.AcquireReaderLock(10)
-            Dim var As Boolean = isRunning_lp
+            Dim isRunningLp As Boolean = isRunning_lp
             isRunningLock.ReleaseReaderLock()
-            Return var
+            Return isRunningLp
         End Get
     End Property
 
