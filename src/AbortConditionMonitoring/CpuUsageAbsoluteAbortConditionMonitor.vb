@@ -63,11 +63,11 @@ Public Class CpuUsageAbsoluteAbortConditionMonitor
   Protected Overrides Function GetAbortReason() As String
     Select Case Me.measureMode_lp
       Case MeasureMode.lowerThen
-        Return String.Format($"process cpu usage was lower then {Me.usagePercent_lp}% for more then {Me.GetAbortConditionTrueTimespan.TotalSeconds} seconds")
+        Return $"process cpu usage was lower then {Me.usagePercent_lp}% for more then {Me.GetAbortConditionTrueTimespan.TotalSeconds} seconds"
       Case MeasureMode.higherThen
-        Return String.Format($"process cpu usage was higher then {Me.usagePercent_lp}% for more then {Me.GetAbortConditionTrueTimespan.TotalSeconds} seconds")
+        Return $"process cpu usage was higher then {Me.usagePercent_lp}% for more then {Me.GetAbortConditionTrueTimespan.TotalSeconds} seconds"
       Case MeasureMode.percentWindow
-        Return String.Format($"process cpu usage was within a static percentage window of +/- {Me.usagePercent_lp}% for more then {Me.GetAbortConditionTrueTimespan.TotalSeconds} seconds")
+        Return $"process cpu usage was within a static percentage window of +/- {Me.usagePercent_lp}% for more then {Me.GetAbortConditionTrueTimespan.TotalSeconds} seconds"
     End Select
     Return "unknown cpuUsage compare mode"
   End Function

@@ -70,26 +70,23 @@ Namespace VALSALOR.Tools.ProcessMonitoring.AbortConditionMonitoring
 
                 Dim fileContent As FileContent = fileContentDictionary.Item(file_DPNE_p)
 
-                If True Then
+                Dim fileInfo As New FileInfo(file_DPNE_p)
 
-                    Dim fileInfo As New FileInfo(file_DPNE_p)
-
-                    ' An unchanged write time and length means nothing new was written. The check
-                    ' then counts as no match without reading the file.
-                    If fileInfo.LastWriteTimeUtc = fileContent.lastFileWriteTime And
-                        fileInfo.Length = fileContent.lastFileLength Then
-                        Return String.Empty
-                    End If
-
-                    ' A shorter file means it was truncated or recreated, so reading starts again
-                    ' at the beginning.
-                    If fileInfo.Length < fileContent.lastFileLength Then
-                        fileContent.nextReadPosition = 0
-                    End If
-                    fileContent.lastFileLength = fileInfo.Length
-
-                    fileContent.lastFileWriteTime = fileInfo.LastWriteTimeUtc
+                ' An unchanged write time and length means nothing new was written. The check
+                ' then counts as no match without reading the file.
+                If fileInfo.LastWriteTimeUtc = fileContent.lastFileWriteTime And
+                    fileInfo.Length = fileContent.lastFileLength Then
+                    Return String.Empty
                 End If
+
+                ' A shorter file means it was truncated or recreated, so reading starts again
+                ' at the beginning.
+                If fileInfo.Length < fileContent.lastFileLength Then
+                    fileContent.nextReadPosition = 0
+                End If
+                fileContent.lastFileLength = fileInfo.Length
+
+                fileContent.lastFileWriteTime = fileInfo.LastWriteTimeUtc
 
                 'remove content older than 1MB plus 10 * maxSearchStringLength
                 Dim halfSize As Integer = 1024 * 1024 + MaxSearchStringLength * 10
@@ -212,7 +209,7 @@ Namespace VALSALOR.Tools.ProcessMonitoring.AbortConditionMonitoring
         Public Overrides Function GetMonitorConditionsInfo() As List(Of String)
 
             Dim l As New List(Of String)
-            l.Add(String.Format(" - File Content      : no file has to contain any of the given strings"))
+            l.Add(" - File Content      : no file has to contain any of the given strings")
             For Each s As String In contentToSearchFor
                 l.Add(String.Format("               string: {0}", s))
             Next

@@ -93,11 +93,11 @@ Public Class MemoryUsageAbsoluteAbortConditionMonitor
   Protected Overrides Function GetAbortReason() As String
     Select Case Me.measureMode_lp
       Case MeasureMode.lowerThen
-        Return String.Format($"process memory usage was lower then {Me.usageMb_lp}% for more then {Me.GetAbortConditionTrueTimespan.TotalSeconds} seconds")
+        Return $"process memory usage was lower then {Me.usageMb_lp}% for more then {Me.GetAbortConditionTrueTimespan.TotalSeconds} seconds"
       Case MeasureMode.higherThen
-        Return String.Format($"process memory usage was higher then {Me.usageMb_lp}% for more then {Me.GetAbortConditionTrueTimespan.TotalSeconds} seconds")
+        Return $"process memory usage was higher then {Me.usageMb_lp}% for more then {Me.GetAbortConditionTrueTimespan.TotalSeconds} seconds"
       Case MeasureMode.percentWindow
-        Return String.Format($"process memory usage was within a static percentage window of +/- {Me.usageMb_lp}% for more then {Me.GetAbortConditionTrueTimespan.TotalSeconds} seconds")
+        Return $"process memory usage was within a static percentage window of +/- {Me.usageMb_lp}% for more then {Me.GetAbortConditionTrueTimespan.TotalSeconds} seconds"
     End Select
     Return "unknown memoryUsage compare mode"
   End Function
