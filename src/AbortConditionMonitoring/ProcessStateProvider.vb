@@ -161,10 +161,9 @@ Public Class ProcessStateProvider : Implements IProcessStateProvider
                 wallTimeInModeSinceLastLook = DateTime.Now.Subtract(lastLookTimestamp)
                 processorTimeInModeSinceLastLook = process.TotalProcessorTime.Subtract(lastLookProcessorTime)
                 processorTimeInModeSinceLastLookDividedByNumberOfCores = TimeSpan.FromMilliseconds(processorTimeInModeSinceLastLook.TotalMilliseconds / processUsesNCores)
-                Dim cpuUsagePercent As Double = 100 / wallTimeInModeSinceLastLook.TotalMilliseconds * processorTimeInModeSinceLastLookDividedByNumberOfCores.TotalMilliseconds
 
                 'return:
-                cpuUsagePercent_loc = cpuUsagePercent
+                cpuUsagePercent_loc = 100 / wallTimeInModeSinceLastLook.TotalMilliseconds * processorTimeInModeSinceLastLookDividedByNumberOfCores.TotalMilliseconds
             Catch ex As Exception
                 log.WarnException($"Error collection CPU statistics: {ex.Message}", ex)
             End Try

@@ -36,8 +36,7 @@ Public Class ProcessThreadStateProvider : Implements IProcessThreadStateProvider
             If lastLookProcessorTime <> TimeSpan.MinValue Then
                 Dim wallTimeInModeSinceLastLook As TimeSpan = DateTime.Now.Subtract(lastLookTimestamp)
                 Dim processorTimeInModeSinceLastLook As TimeSpan = processThread.TotalProcessorTime.Subtract(lastLookProcessorTime)
-                Dim cpuUsagePercent As Double = 100 / wallTimeInModeSinceLastLook.TotalMilliseconds * processorTimeInModeSinceLastLook.TotalMilliseconds
-                cpuUsagePercent_loc = cpuUsagePercent
+                cpuUsagePercent_loc = 100 / wallTimeInModeSinceLastLook.TotalMilliseconds * processorTimeInModeSinceLastLook.TotalMilliseconds
             End If
 
             lastLookTimestamp = DateTime.Now
