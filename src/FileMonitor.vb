@@ -72,9 +72,7 @@ Public Class FileMonitor : Implements IFileMonitor
         TailForceTime_ms = tailForceMilliseconds
 
         If String.IsNullOrEmpty(FileSearchMask_DPNE) Then
-            Dim msg As String = "Cannot monitor file, FilePath property is null or empty."
-            Dim fme As New FileMonitoringEventArgs(FileSearchMask_DPNE, msg)
-            RaiseEvent FileMonitoringEvent(Me, fme)
+            RaiseEvent FileMonitoringEvent(Me, New FileMonitoringEventArgs(FileSearchMask_DPNE, "Cannot monitor file, FilePath property is null or empty."))
             Exit Sub
         End If
 
@@ -254,7 +252,6 @@ Public Class FileMonitor : Implements IFileMonitor
     ''' <param name="File_DPNE_p">DPNE with search pattern for file name.</param>
     ''' <param name="processToMonitorStartTime_p">Optional. When we iterate through more processes, the start time of the process to monitor, used to filter the files.</param>
     Public Shared Function GetFirstMatchingFile(ByVal File_DPNE_p As String, Optional processToMonitorStartTime_p As DateTime = Nothing) As String
-        Dim strResult As String
         Dim dpn As String = System.IO.Path.GetDirectoryName(File_DPNE_p)
         Dim fn As String = System.IO.Path.GetFileName(File_DPNE_p)
 
@@ -279,8 +276,7 @@ Public Class FileMonitor : Implements IFileMonitor
             log.Warn(ex, "Cannot search for files matching {0}: {1}", File_DPNE_p, ex.Message)
         End Try
 
-        strResult = File_DPNE_p
-        Return strResult
+        Return File_DPNE_p
     End Function
 
     ''' <summary>
