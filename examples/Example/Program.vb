@@ -30,7 +30,6 @@ Module Program
             AddHandler pm.KillingProcess, Sub(s, e) Console.WriteLine($"killing: {e.Process.Id}")
 
             Dim result As ProcessMonitoringResults = pm.Run(settings, Nothing, resultsFile)
-            result.ToFile(resultsFile)
 
             Console.WriteLine($"end type: {result.EndType}")
             Console.WriteLine($"exit code: {result.ExitCode}")
