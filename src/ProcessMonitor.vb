@@ -415,12 +415,12 @@ Namespace VALSALOR.Tools.ProcessMonitoring
                     ' killed.
                     If NXServicePid <> 0 Then
                         'stop NX service
-                        Dim processCMM As Process = Nothing
+                        Dim processNXService As Process = Nothing
                         Try
-                            processCMM = Process.GetProcessById(NXServicePid)
-                            If Not (processCMM Is Nothing) Then
+                            processNXService = Process.GetProcessById(NXServicePid)
+                            If Not (processNXService Is Nothing) Then
                                 result.AppendLine($"OK: NXService process with id {NXServicePid} found")
-                                result.AppendLine(ProcessExtensions.KillProcess(processCMM))
+                                result.AppendLine(ProcessExtensions.KillProcess(processNXService))
                             Else
                                 result.AppendLine($"ERR: NXService process with id {NXServicePid} not found")
                             End If
