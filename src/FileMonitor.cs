@@ -293,8 +293,8 @@ namespace VALSALOR.Tools.ProcessMonitoring
 					var files = new System.IO.DirectoryInfo(d).GetFiles(filterfilename, FilePaths.ContainsSubdirPattern(File_DPNE_p)
 						? System.IO.SearchOption.AllDirectories
 						: System.IO.SearchOption.TopDirectoryOnly);
-					var files2 = files.OrderByDescending(x => x.LastWriteTime);
-					if (files2 != null && files2.Count() > 0)
+					var filesByLastWriteTime = files.OrderByDescending(x => x.LastWriteTime);
+					if (filesByLastWriteTime != null && filesByLastWriteTime.Count() > 0)
 					{
 						// A start time is only applied when it is non-default and later than
 						// Tools_cls.ProcessMonitorStartTime; then the newest match must have been
@@ -303,14 +303,14 @@ namespace VALSALOR.Tools.ProcessMonitoring
 						if (System.DateTime.Compare(processToMonitorStartTime_p, DateTime.MinValue) != 0
 							&& Tools_cls.ProcessMonitorStartTime < processToMonitorStartTime_p)
 						{
-							if (processToMonitorStartTime_p < files2.ElementAtOrDefault(0).LastWriteTime)
+							if (processToMonitorStartTime_p < filesByLastWriteTime.ElementAtOrDefault(0).LastWriteTime)
 							{
-								return files2.ElementAtOrDefault(0).FullName;
+								return filesByLastWriteTime.ElementAtOrDefault(0).FullName;
 							}
 						}
 						else
 						{
-							return files2.ElementAtOrDefault(0).FullName;
+							return filesByLastWriteTime.ElementAtOrDefault(0).FullName;
 						}
 					}
 				}
